@@ -2,7 +2,7 @@ Imports System.Text
 Imports Easy.Win.Input
 Imports Easy.Win.EasyBill
 
-Module ModSMSC
+Public Module ModSMSC
     Public Cnn As EasyDBConnection
     Public UserID As Integer
     Public EasyUser As New EasyUser.EasyUser

@@ -1,0 +1,69 @@
+'测试的准备：连接 MariaDB（设置 EASYWIN_DB）、启动网关替身、清空表；以及依次操作弹出窗体的 UIDriver
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Friend Module TestDB
+    Public Const GatewayUrl As String = "http://127.0.0.1:18790/"
+    Public ReadOnly GatewayFile As String = IO.Path.GetTempFileName()
+
+    ''每个测试开始时调用：第一次连接数据库、启动网关替身，每次清空表
+    Public Sub Reset()
+        If ModSMSC.Cnn Is Nothing Then
+            ModSMSC.Cnn = New EasyDBConnection(If(Environment.GetEnvironmentVariable("EASYWIN_DB"), "Server=localhost;Database=easywin;User ID=easywin;Password=easywin"))
+            OA.EasyOA.Cnn = ModSMSC.Cnn
+            Call New Threading.Thread(Sub() SmsGateway.Gateway.Main({GatewayUrl, GatewayFile, "acct", "secret"})) With {.IsBackground = True}.Start()
+            Threading.Thread.Sleep(500)
+        End If
+        For Each tmpTable As String In {"t_SMS_Sender", "t_SMS_Scheme", "t_SMS_New", "t_SMS_His", "t_SMS_ReplyWait", "t_SMS_ComMsg", "t_User", "t_OA_ReferToOrg"}
+            ModSMSC.Cnn.Execute("Delete from " & tmpTable)
+        Next
+        IO.File.WriteAllText(GatewayFile, "")
+    End Sub
+
+    ''提示框（Mono 的 MessageBoxForm）：核对提示的文字，按 Result 关闭
+    Public Function Answer(ByVal Text As String, ByVal Result As DialogResult) As Action(Of Form)
+        Return Sub(frm)
+                   Assert.Equal(Text, frm.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm))
+                   frm.DialogResult = Result
+               End Sub
+    End Function
+
+    Public Function Count(ByVal Where As String, ByVal ParamArray Paras() As Object) As Integer
+        Return ModSMSC.Cnn.GetSingleValue("Select count(*) from t_SMS_New Where " & Where, Paras)
+    End Function
+End Module
+
+''最上层的窗体每换一个，就对它执行下一个动作；动作中的异常在 Finish 时抛出
+Friend Class UIDriver
+    Private WithEvents tmpTimer As New Timer With {.Interval = 100}
+    Private tmpSteps As Queue(Of Action(Of Form))
+    Private tmpLast As Form
+    Private tmpError As Exception
+
+    Public Sub New(ByVal ParamArray Steps() As Action(Of Form))
+        tmpSteps = New Queue(Of Action(Of Form))(Steps)
+        tmpTimer.Start()
+    End Sub
+
+    Private Sub tmpTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles tmpTimer.Tick
+        If Application.OpenForms.Count = 0 Then Exit Sub
+        Dim frm As Form = Application.OpenForms(Application.OpenForms.Count - 1)
+        If frm Is tmpLast OrElse Not frm.Visible OrElse tmpSteps.Count = 0 Then Exit Sub
+        tmpLast = frm
+        ''动作可能打开模式对话框：在消息循环中执行，不在 Tick 中执行
+        Dim tmpStep As Action(Of Form) = tmpSteps.Dequeue()
+        frm.BeginInvoke(New Action(Sub()
+                                       Try
+                                           tmpStep(frm)
+                                       Catch ex As Exception
+                                           tmpError = ex
+                                           frm.Close()
+                                       End Try
+                                   End Sub))
+    End Sub
+
+    Public Sub Finish()
+        tmpTimer.Stop()
+        If tmpError IsNot Nothing Then Throw tmpError
+        Assert.Equal(0, tmpSteps.Count)
+    End Sub
+End Class
