@@ -28,7 +28,7 @@ Public Class DialogTests
     <Fact>
     Public Sub NewMessageSendsWithCommonText()
         Reset()
-        ModSMSC.Cnn.Execute("Insert Into t_SMS_Sender(FSenderID,FSenderAgent) Values(1,'service')")
+        AddSender(1, "", "service")
         ModSMSC.Cnn.Execute("Insert Into t_SMS_ComMsg(FContent) Values('货已发出')")
         Dim tmpDriver As New UIDriver(
             Sub(f)
@@ -50,7 +50,7 @@ Public Class DialogTests
     <Fact>
     Public Sub NewMessageWithoutMobileSendsNothing()
         Reset()
-        ModSMSC.Cnn.Execute("Insert Into t_SMS_Sender(FSenderID,FSenderAgent) Values(1,'service')")
+        AddSender(1, "", "service")
         Dim tmpDriver As New UIDriver(
             Sub(f)
                 Dim frm As frmNewMsg = f
@@ -67,7 +67,7 @@ Public Class DialogTests
     <Fact>
     Public Sub GroupSendSendsEachRowWithMobile()
         Reset()
-        ModSMSC.Cnn.Execute("Insert Into t_SMS_Sender(FSenderID,FSenderAgent) Values(1,'service')")
+        AddSender(1, "", "service")
         Dim tmpDriver As New UIDriver(
             Sub(f)
                 Dim frm As frmGroupSender = f

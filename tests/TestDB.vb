@@ -19,6 +19,16 @@ Friend Module TestDB
         IO.File.WriteAllText(GatewayFile, "")
     End Sub
 
+    ''发送人：服务商地址为网关替身，账号 acct
+    Public Sub AddSender(ByVal SenderID As Integer, ByVal SenderType As String, ByVal SenderAgent As String, Optional ByVal Password As String = "secret", Optional ByVal Sign As String = "", Optional ByVal Active As Integer = 1)
+        ModSMSC.Cnn.Execute("Insert Into t_SMS_Sender(FSenderID,FSenderType,FSenderAgent,FPara1,FPara2,FPara3,FPara5,FActive) Values(@p0,@p1,@p2,@p3,'acct',@p4,@p5,@p6)", SenderID, SenderType, SenderAgent, GatewayUrl, Password, Sign, Active)
+    End Sub
+
+    ''网关替身收下的短信：每行 手机号码<TAB>内容
+    Public Function Delivered() As String
+        Return IO.File.ReadAllText(GatewayFile)
+    End Function
+
     ''提示框（Mono 的 MessageBoxForm）：核对提示的文字，按 Result 关闭
     Public Function Answer(ByVal Text As String, ByVal Result As DialogResult) As Action(Of Form)
         Return Sub(frm)
