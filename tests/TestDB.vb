@@ -16,6 +16,9 @@ Friend Module TestDB
         For Each tmpTable As String In {"t_SMS_Sender", "t_SMS_Scheme", "t_SMS_New", "t_SMS_His", "t_SMS_ReplyWait", "t_SMS_ComMsg", "t_User", "t_OA_ReferToOrg"}
             ModSMSC.Cnn.Execute("Delete from " & tmpTable)
         Next
+        ModSMSC.Cnn.Execute("Create Table If Not Exists t_TestBill(FBillID INT, FBillNo VARCHAR(20), FCheck1 INT, FEmpID INT)")
+        ModSMSC.Cnn.Execute("Create Table If Not Exists t_TestEntry(FBillID INT, FItem VARCHAR(20), FQty INT)")
+        ModSMSC.Cnn.Execute("Delete from t_TestBill; Delete from t_TestEntry; Insert Into t_TestBill Values(7,'B001',1,5); Insert Into t_TestEntry Values(7,'螺丝',10),(7,'螺母',20)")
         IO.File.WriteAllText(GatewayFile, "")
     End Sub
 
@@ -23,6 +26,15 @@ Friend Module TestDB
     Public Sub AddSender(ByVal SenderID As Integer, ByVal SenderType As String, ByVal SenderAgent As String, Optional ByVal Password As String = "secret", Optional ByVal Sign As String = "", Optional ByVal Active As Integer = 1)
         ModSMSC.Cnn.Execute("Insert Into t_SMS_Sender(FSenderID,FSenderType,FSenderAgent,FPara1,FPara2,FPara3,FPara5,FActive) Values(@p0,@p1,@p2,@p3,'acct',@p4,@p5,@p6)", SenderID, SenderType, SenderAgent, GatewayUrl, Password, Sign, Active)
     End Sub
+
+    Public Sub AddScheme(ByVal SchemeID As String, ByVal CreateWhen As String, ByVal SenderID As Integer, ByVal MobileNo As String, ByVal Name As String, ByVal Corp As String, ByVal Content As String, Optional ByVal CommandName As String = "")
+        ModSMSC.Cnn.Execute("Insert Into t_SMS_Scheme(FSchemeID,FDataID,FCreateWhen,FCommandName,FSenderID,FReceiveMobileNo,FReceiveName,FReceiveCorp,FContent) Values(@p0,'T1',@p1,@p2,@p3,@p4,@p5,@p6,@p7)", SchemeID, CreateWhen, CommandName, SenderID, MobileNo, Name, Corp, Content)
+    End Sub
+
+    ''单据 7（t_TestBill，明细表 t_TestEntry 两行）的单据窗口
+    Public Function BillWindow() As Easy.Win.EasyBill.DataWindow
+        Return New Easy.Win.EasyBill.DataWindow(ModSMSC.Cnn, "t_TestBill", 7)
+    End Function
 
     ''网关替身收下的短信：每行 手机号码<TAB>内容
     Public Function Delivered() As String
