@@ -38,8 +38,6 @@ Public Class BillTests
     Public Sub SelectRecipientSetsGiveMobilesNamesAndCorps()
         Reset()
         AddSender(1, "", "service")
-        ModSMSC.Cnn.Execute("Create Table If Not Exists t_TestEmp(FEmpID INT, FName VARCHAR(20), FMobile VARCHAR(20), FCorp VARCHAR(20))")
-        ModSMSC.Cnn.Execute("Delete from t_TestEmp; Insert Into t_TestEmp Values(5,'张三','13800000005','甲公司'),(6,'李四','13800000006','乙公司')")
         AddScheme("S1", "Save", 1, "select FMobile from t_TestEmp", "select FName from t_TestEmp Where FEmpID=[FEmpID]", "", "一列")
         AddScheme("S2", "Save", 1, "select FEmpID,FMobile from t_TestEmp", "select FEmpID,FName from t_TestEmp", "select FEmpID,FCorp from t_TestEmp", "两列")
         tmpBill.RaiseAfterSave(Args(New AfterSaveEventArgs))

@@ -19,6 +19,8 @@ Friend Module TestDB
         ModSMSC.Cnn.Execute("Create Table If Not Exists t_TestBill(FBillID INT, FBillNo VARCHAR(20), FCheck1 INT, FEmpID INT)")
         ModSMSC.Cnn.Execute("Create Table If Not Exists t_TestEntry(FBillID INT, FItem VARCHAR(20), FQty INT)")
         ModSMSC.Cnn.Execute("Delete from t_TestBill; Delete from t_TestEntry; Insert Into t_TestBill Values(7,'B001',1,5); Insert Into t_TestEntry Values(7,'螺丝',10),(7,'螺母',20)")
+        ModSMSC.Cnn.Execute("Create Table If Not Exists t_TestEmp(FEmpID INT, FName VARCHAR(20), FMobile VARCHAR(20), FCorp VARCHAR(20))")
+        ModSMSC.Cnn.Execute("Delete from t_TestEmp; Insert Into t_TestEmp Values(5,'张三','13800000005','甲公司'),(6,'李四','13800000006','乙公司')")
         IO.File.WriteAllText(GatewayFile, "")
     End Sub
 
@@ -31,7 +33,7 @@ Friend Module TestDB
         ModSMSC.Cnn.Execute("Insert Into t_SMS_Scheme(FSchemeID,FDataID,FCreateWhen,FCommandName,FSenderID,FReceiveMobileNo,FReceiveName,FReceiveCorp,FContent) Values(@p0,'T1',@p1,@p2,@p3,@p4,@p5,@p6,@p7)", SchemeID, CreateWhen, CommandName, SenderID, MobileNo, Name, Corp, Content)
     End Sub
 
-    ''单据 7（t_TestBill，明细表 t_TestEntry 两行）的单据窗口
+    ''单据 7（t_TestBill，明细表 t_TestEntry 两行；职员表 t_TestEmp）的单据窗口
     Public Function BillWindow() As Easy.Win.EasyBill.DataWindow
         Return New Easy.Win.EasyBill.DataWindow(ModSMSC.Cnn, "t_TestBill", 7)
     End Function
