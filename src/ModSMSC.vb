@@ -71,13 +71,13 @@ Public Module ModSMSC
                 End If
                 Select Case tmpRow("FSenderType")
                     Case "创瑞"
-                        Dim tmpret As String = PushToWeb(tmpRow("FPara1"), "name=" & tmpRow("FPara2") & "&pwd=" & tmpRow("FPara3") & "&content=" & Content & "&mobile=" & ToMobileNo & "&type=pt", System.Text.Encoding.UTF8)
+                        Dim tmpret As String = PushToWeb(tmpRow("FPara1"), "name=" & System.Net.WebUtility.UrlEncode(tmpRow("FPara2")) & "&pwd=" & System.Net.WebUtility.UrlEncode(tmpRow("FPara3")) & "&content=" & System.Net.WebUtility.UrlEncode(Content) & "&mobile=" & System.Net.WebUtility.UrlEncode(ToMobileNo) & "&type=pt", System.Text.Encoding.UTF8)
                         If tmpret.Split(",")(0) <> "0" Then
                             Throw New Exception(tmpret)
                         End If
                         Return True
                     Case "荣润"
-                        Dim tmpret As String = PushToWeb(tmpRow("FPara1"), "namename=" & tmpRow("FPara2") & "&password=" & tmpRow("FPara3") & "&content=" & Content & "&mobile=" & ToMobileNo, System.Text.Encoding.UTF8)
+                        Dim tmpret As String = PushToWeb(tmpRow("FPara1"), "namename=" & System.Net.WebUtility.UrlEncode(tmpRow("FPara2")) & "&password=" & System.Net.WebUtility.UrlEncode(tmpRow("FPara3")) & "&content=" & System.Net.WebUtility.UrlEncode(Content) & "&mobile=" & System.Net.WebUtility.UrlEncode(ToMobileNo), System.Text.Encoding.UTF8)
                         If tmpret.Split(",")(0) <> "0" Then
                             Throw New Exception(tmpret)
                         End If
@@ -90,8 +90,10 @@ Public Module ModSMSC
                         & "','" & EasyFC.SQLEncode(Content) & "','" _
                         & "','" & EasyFC.SQLEncode(SrcModule) & "'," & SenderID & ",getdate())")
                 End If
+                Return True
             Case Else
                 Dim tmpret As String = PushToWeb(tmpSenderAgent, ToMobileNo & vbTab & ToName & vbTab & ToCorp & vbTab & Content & vbTab & SrcModule & vbTab & SenderID, System.Text.Encoding.UTF8)
+                Return True
         End Select
     End Function
 

@@ -3,8 +3,8 @@ Public Class SendTests
     Public Sub ProviderSendAppendsSignature()
         Reset()
         AddSender(1, "创瑞", "", Sign:="【公司】")
-        Assert.True(ModSMSC.SendSMS("13800000001", "张三", "甲公司", "货已发出", "测试", 0, False))
-        Assert.Equal("13800000001" & vbTab & "货已发出【公司】" & vbLf, Delivered())
+        Assert.True(ModSMSC.SendSMS("13800000001", "张三", "甲公司", "货已发出&单价=5+1 10%", "测试", 0, False))
+        Assert.Equal("13800000001" & vbTab & "货已发出&单价=5+1 10%【公司】" & vbLf, Delivered())
     End Sub
 
     <Fact>
