@@ -92,7 +92,7 @@ Public Module ModSMSC
                 End If
                 Return True
             Case Else
-                Dim tmpret As String = PushToWeb(tmpSenderAgent, ToMobileNo & vbTab & ToName & vbTab & ToCorp & vbTab & Content & vbTab & SrcModule & vbTab & SenderID, System.Text.Encoding.UTF8)
+                PushToWeb(tmpSenderAgent, ToMobileNo & vbTab & ToName & vbTab & ToCorp & vbTab & Content & vbTab & SrcModule & vbTab & SenderID, System.Text.Encoding.UTF8)
                 Return True
         End Select
     End Function
