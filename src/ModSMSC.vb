@@ -147,7 +147,7 @@ Public Module ModSMSC
         ''参数：
         ''1.SchemeID:方案ID
         ''2.ProcItemID:处理明细ID
-        ''3.ProcUserID:处理人帐号号
+        ''3.ProcUserID:处理人帐号
         ''4.ReplyKeys:回复关键字
         ''5.SrcModule:来源模块
         ''6. ToMobileNoSet,ToNameSet,ToCorpSet：接收人的手机号，姓名，组别集，短信内容:可以是SQL语句，SQL语言返回第一列必须是手机号码，第二列联系人姓名
@@ -173,7 +173,7 @@ Public Module ModSMSC
         ''参数：
         ''1.SchemeID:方案ID
         ''2.ProcItemID:处理明细ID
-        ''3.ProcUserID:处理人帐号号
+        ''3.ProcUserID:处理人帐号
         ''4.ReplyKeys:回复关键字
         ''5.SrcModule:来源模块
         ''6. ToMobileNoSet,ToNameSet,ToCorpSet：接收人的手机号，姓名，组别集，短信内容:可以是SQL语句，SQL语言返回第一列必须是手机号码，第二列联系人姓名
@@ -258,8 +258,8 @@ Public Module ModSMSC
     End Sub
 
     Private Function SetText(ByVal dw As DataWindow, ByVal Text As String) As String
-      Dim tmpIsSQL As Boolean = LCase(Left(Trim(Text), 7)) = "select "
-      Dim p1 As Integer
+        Dim tmpIsSQL As Boolean = LCase(Left(Trim(Text), 7)) = "select "
+        Dim p1 As Integer
         p1 = InStr(Text, "[")
         While p1 > 0
             Dim tmpStr As String
